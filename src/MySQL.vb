@@ -1,0 +1,158 @@
+Imports MySql.Data.MySqlClient
+Imports System.Data
+
+''' <summary>
+''' Each call builds its own connection from these four properties, opens it, and closes it before
+''' returning. Failures are not thrown. They come back as the exception message in place of the word
+''' "SUKSES".
+''' </summary>
+Public Class MySQL
+    Private _Server As String
+    Private _Database As String
+    Private _UserID As String
+    Private _Password As String
+
+    Public Property Server() As String
+        Get
+            Return _Server
+        End Get
+        Set(ByVal value As String)
+            _Server = value
+        End Set
+    End Property
+
+    Public Property Database() As String
+        Get
+            Return _Database
+        End Get
+        Set(ByVal value As String)
+            _Database = value
+        End Set
+    End Property
+
+    Public Property UserId() As String
+        Get
+            Return _UserID
+        End Get
+        Set(ByVal value As String)
+            _UserID = value
+        End Set
+    End Property
+
+    Public Property Password() As String
+        Get
+            Return _Password
+        End Get
+        Set(ByVal value As String)
+            _Password = value
+        End Set
+    End Property
+
+    Private Function GetConnectionString() As String
+        ' Each value is wrapped in single quotes. With Server "db1" and Database "sales" the
+        ' string reads SERVER='db1'; ... DATABASE='sales';.
+        Return "SERVER='" & _Server & "'; USER='" & _UserID & "'; PASSWORD='" & _Password & "'; DATABASE='" & _Database & "';"
+    End Function
+
+    ''' <summary>
+    ''' Returns "SUKSES" when the connection opens. Returns "GAGAL" if Open returns without the
+    ''' state becoming Open. Otherwise it returns the exception message, so callers must compare
+    ''' against the literal word.
+    ''' </summary>
+    Public Function TestKoneksi() As String
+        Try
+            Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+            Dim oraCommand As MySqlCommand = New MySqlCommand()
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            oraConnection.Open()
+            If oraConnection.State = ConnectionState.Open Then
+                ' The connection is closed before reporting success, so a test leaves no session
+                ' behind.
+                oraConnection.Close()
+                Return "SUKSES"
+            Else
+                Return "GAGAL"
+            End If
+        Catch ex As Exception
+            Return ex.Message
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' For statements that return no rows. StringResult is "SUKSES" only when both the execute and
+    ''' the close finished.
+    ''' </summary>
+    Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String)
+        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim oraCommand As MySqlCommand = New MySqlCommand()
+        Try
+            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
+            oraCommand.Connection = oraConnection
+            ' A timeout of 0 means no limit. A long statement is never cut off, and the caller
+            ' waits as long as the server does.
+            oraCommand.CommandTimeout = 0
+            oraCommand.CommandType = CommandType.Text
+            oraCommand.CommandText = Query
+            oraCommand.ExecuteNonQuery()
+            oraCommand = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            ' This is set after the close, so an error while closing is reported as its message.
+            StringResult = "SUKSES"
+        Catch ex As Exception
+            StringResult = ex.Message
+        End Try
+    End Sub
+
+    Public Sub GetExecute(ByVal Query As String, ByVal ArrayImage() As Byte, ByRef StringResult As String)
+        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim oraCommand As MySqlCommand = New MySqlCommand()
+        Try
+            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
+            oraCommand.Connection = oraConnection
+            oraCommand.CommandTimeout = 0
+            oraCommand.CommandType = CommandType.Text
+            oraCommand.CommandText = Query
+            oraCommand.Parameters.AddWithValue("@Picture", ArrayImage)
+            oraCommand.ExecuteNonQuery()
+            oraCommand = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            StringResult = "SUKSES"
+        Catch ex As Exception
+            StringResult = ex.Message
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The rows are loaded into a table named "MyTable". On failure TabelResult is Nothing, so
+    ''' check StringResult before using it.
+    ''' </summary>
+    Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String, ByRef TabelResult As DataTable)
+        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim oraCommand As MySqlCommand = New MySqlCommand()
+        Dim oraDataAdapter As MySqlDataAdapter = New MySqlDataAdapter()
+        Dim oraDataSet As DataSet = New DataSet()
+        Try
+            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
+            oraCommand.Connection = oraConnection
+            oraCommand.CommandTimeout = 0
+            oraCommand.CommandType = CommandType.Text
+            oraCommand.CommandText = Query
+            oraDataAdapter.SelectCommand = oraCommand
+            ' The connection was opened beforehand, so Fill leaves it open. That is why the close
+            ' below is needed.
+            oraDataAdapter.Fill(oraDataSet, "MyTable")
+            StringResult = "SUKSES"
+            ' The table stays reachable through TabelResult after the local DataSet reference is
+            ' cleared below.
+            TabelResult = oraDataSet.Tables("MyTable")
+            oraDataAdapter = Nothing
+            oraDataSet = Nothing
+            oraCommand = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+        Catch ex As Exception
+            StringResult = ex.Message
+            TabelResult = Nothing
+        End Try
+    End Sub
+
+End Class
