@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # The README's test command: as root, installs and starts MariaDB and PostgreSQL where they are
-# missing, makes the test users and databases, then runs the tests.
+# missing, makes the test users and databases, starts stubs/SqlServer, then runs the tests.
 set -euo pipefail
 cd "$(dirname "$0")"
 DB_USER=${ACTDB_USER:-actdb} DB_PASS=${ACTDB_PASSWORD:-actdb} DB_NAME=${ACTDB_DATABASE:-actdb}
@@ -27,5 +27,13 @@ as_pg() { su postgres -c "psql -v ON_ERROR_STOP=1 -tAc \"$1\""; }
 as_pg "SELECT 1 FROM pg_roles WHERE rolname='$DB_USER'" | grep -q 1 || as_pg "CREATE ROLE $DB_USER LOGIN"
 as_pg "ALTER ROLE $DB_USER LOGIN PASSWORD '$DB_PASS'"
 as_pg "SELECT 1 FROM pg_database WHERE datname='$DB_NAME'" | grep -q 1 || as_pg "CREATE DATABASE $DB_NAME OWNER $DB_USER"
+
+# The SQL Server stand-in keeps its SQLite files in a folder of its own, and stops with this script.
+dotnet build stubs/SqlServer -o stubs/SqlServer/bin/run
+data=$(mktemp -d)
+(cd "$data" && exec dotnet "$OLDPWD/stubs/SqlServer/bin/run/SqlServer.dll" "$DB_USER" "$DB_PASS" "${ACTDB_MSSQL_PORT:-1433}") &
+server=$!
+trap 'kill $server 2>/dev/null; rm -rf "$data"' EXIT
+for _ in $(seq 60); do (exec 3<>"/dev/tcp/127.0.0.1/${ACTDB_MSSQL_PORT:-1433}") 2>/dev/null && break; sleep 1; done
 
 dotnet test tests
