@@ -1,5 +1,3 @@
-Imports ActDatabase
-
 Module Program
     Sub Main()
         Dim Db As New SQLite With {.Location = IO.Path.Combine(IO.Path.GetTempPath(), "actdb-example.db")}

@@ -131,7 +131,7 @@ Class Session
 
     Private Sub Batch(Request As BinaryReader)
         Request.ReadBytes(Request.ReadInt32() - 4)              ' ALL_HEADERS
-        Run(Unicode.GetString(Request.ReadBytes(CInt(Request.BaseStream.Length - Request.BaseStream.Position))), {}, &HFD)
+        RunSql(Unicode.GetString(Request.ReadBytes(CInt(Request.BaseStream.Length - Request.BaseStream.Position))), {}, &HFD)
     End Sub
 
     ''' <summary>An RPC to sp_executesql: the statement, its declarations, then the parameters by name.</summary>
@@ -149,7 +149,7 @@ Class Session
             Request.ReadByte()                                  ' status flags
             Parameters.Add(New SQLiteParameter(Name, ReadValue(Request)))
         End While
-        Run(Parameters(0).Value, Parameters.Skip(2).ToArray(), &HFE)
+        RunSql(Parameters(0).Value, Parameters.Skip(2).ToArray(), &HFE)
     End Sub
 
     ''' <summary>Reads a parameter's TYPE_INFO and value: NVARCHAR, or NTEXT past 4000 characters, for
@@ -190,7 +190,7 @@ Class Session
 
     ''' <summary>Runs the SQL on SQLite and replies with each result set, then the final DONE with the
     ''' count of rows changed. An SQLite error is thrown and comes back as an ERROR token.</summary>
-    Private Sub Run(Sql As String, Parameters As SQLiteParameter(), Final As Byte)
+    Private Sub RunSql(Sql As String, Parameters As SQLiteParameter(), Final As Byte)
         Using Command As New SQLiteCommand(Sql, Db)
             Command.Parameters.AddRange(Parameters)
             Using Reader = Command.ExecuteReader()
