@@ -30,6 +30,7 @@ Class Session
     Private ReadOnly Client As TcpClient
     Private ReadOnly Stream As NetworkStream
     Private Reply As BinaryWriter
+    Private Final As Byte                                       ' DONEPROC ends an RPC, DONE the rest
     Private PacketSize As Integer = 4096
     Private Db As SQLiteConnection
 
@@ -46,7 +47,7 @@ Class Session
                 If Message Is Nothing Then Exit Do
                 Dim Request As New BinaryReader(New MemoryStream(Message), Unicode)
                 Reply = New BinaryWriter(New MemoryStream(), Unicode)
-                Dim Final As Byte = If(Type = 3, &HFE, &HFD)    ' DONEPROC ends an RPC, DONE the rest
+                Final = If(Type = 3, &HFE, &HFD)
                 Try
                     Select Case Type
                         Case &H12 : PreLogin()
@@ -131,7 +132,7 @@ Class Session
 
     Private Sub Batch(Request As BinaryReader)
         Request.ReadBytes(Request.ReadInt32() - 4)              ' ALL_HEADERS
-        RunSql(Unicode.GetString(Request.ReadBytes(CInt(Request.BaseStream.Length - Request.BaseStream.Position))), {}, &HFD)
+        RunSql(Unicode.GetString(Request.ReadBytes(CInt(Request.BaseStream.Length - Request.BaseStream.Position))), {})
     End Sub
 
     ''' <summary>An RPC to sp_executesql: the statement, its declarations, then the parameters by name.</summary>
@@ -149,7 +150,7 @@ Class Session
             Request.ReadByte()                                  ' status flags
             Parameters.Add(New SQLiteParameter(Name, ReadValue(Request)))
         End While
-        RunSql(Parameters(0).Value, Parameters.Skip(2).ToArray(), &HFE)
+        RunSql(Parameters(0).Value, Parameters.Skip(2).ToArray())
     End Sub
 
     ''' <summary>Reads a parameter's TYPE_INFO and value: NVARCHAR, or NTEXT past 4000 characters, for
@@ -190,7 +191,7 @@ Class Session
 
     ''' <summary>Runs the SQL on SQLite and replies with each result set, then the final DONE with the
     ''' count of rows changed. An SQLite error is thrown and comes back as an ERROR token.</summary>
-    Private Sub RunSql(Sql As String, Parameters As SQLiteParameter(), Final As Byte)
+    Private Sub RunSql(Sql As String, Parameters As SQLiteParameter())
         Using Command As New SQLiteCommand(Sql, Db)
             Command.Parameters.AddRange(Parameters)
             Using Reader = Command.ExecuteReader()
