@@ -54,6 +54,7 @@ Public Class MsAccess
             StringResult = "SUKSES"
         Catch Ex As Exception
             StringResult = Ex.Message
+            If AccessKoneksi.State = ConnectionState.Open Then AccessKoneksi.Close()
         End Try
     End Sub
 
@@ -86,6 +87,7 @@ Public Class MsAccess
         Catch Ex As Exception
             StringResult = Ex.Message
             TabelResult = Nothing
+            If AccessKoneksi.State = ConnectionState.Open Then AccessKoneksi.Close()
         End Try
     End Sub
 

@@ -62,6 +62,7 @@ Public Class MsSQL
             StringResult = "SUKSES"
         Catch Ex As Exception
             StringResult = Ex.Message
+            If MsKoneksi.State = ConnectionState.Open Then MsKoneksi.Close()
         End Try
     End Sub
 
@@ -83,6 +84,7 @@ Public Class MsSQL
             StringResult = "SUKSES"
         Catch Ex As Exception
             StringResult = Ex.Message
+            If MsKoneksi.State = ConnectionState.Open Then MsKoneksi.Close()
         End Try
     End Sub
 
@@ -118,6 +120,7 @@ Public Class MsSQL
         Catch Ex As Exception
             StringResult = Ex.Message
             TabelResult = Nothing
+            If MsKoneksi.State = ConnectionState.Open Then MsKoneksi.Close()
         End Try
     End Sub
 

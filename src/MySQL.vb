@@ -100,6 +100,7 @@ Public Class MySQL
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 
@@ -119,6 +120,7 @@ Public Class MySQL
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 
@@ -152,6 +154,7 @@ Public Class MySQL
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 

@@ -73,6 +73,7 @@ Public Class Oracle
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 
@@ -104,6 +105,7 @@ Public Class Oracle
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 

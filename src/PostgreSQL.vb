@@ -107,6 +107,7 @@ Public Class PostgreSQL
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 
@@ -138,6 +139,7 @@ Public Class PostgreSQL
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 

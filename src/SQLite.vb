@@ -63,6 +63,7 @@ Public Class SQLite
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 
@@ -93,6 +94,7 @@ Public Class SQLite
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
+            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
         End Try
     End Sub
 

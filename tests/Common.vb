@@ -38,4 +38,38 @@ Module Common
         Assert.Equal(Image, Rows.Rows(0)("picture"))
     End Sub
 
+    ''' <summary>
+    ''' A failing statement, image statement (where the class has one) and query each give a message
+    ''' and leave no more connections open than a successful call does.
+    ''' </summary>
+    Sub AssertFailuresCloseTheConnection(Db As Object, OpenConnections As Func(Of Integer), Optional WithImage As Boolean = False)
+        Dim Result = "", Rows As DataTable = Nothing
+        Assert.Equal("SUKSES", CStr(Db.TestKoneksi()))
+        Dim Before = OpenConnections()
+        Db.GetExecute("DELETE FROM no_such_table", Result)
+        Assert.Contains("no_such_table", Result)
+        Assert.Equal(Before, OpenConnections())
+        If WithImage Then
+            Db.GetExecute("INSERT INTO no_such_table VALUES (@Picture)", New Byte() {1}, Result)
+            Assert.Contains("no_such_table", Result)
+            Assert.Equal(Before, OpenConnections())
+        End If
+        Db.GetExecute("SELECT * FROM no_such_table", Result, Rows)
+        Assert.Contains("no_such_table", Result)
+        Assert.Equal(Before, OpenConnections())
+    End Sub
+
+    ''' <summary>Established connections from this machine to a server's port.</summary>
+    Function ServerConnections(Port As String) As Integer
+        Dim RemotePort = ":" & CInt(Port).ToString("X4")
+        Return {"/proc/net/tcp", "/proc/net/tcp6"}.SelectMany(Function(F) IO.File.ReadAllLines(F).Skip(1)) _
+            .Select(Function(L) L.Split(" "c, StringSplitOptions.RemoveEmptyEntries)) _
+            .Count(Function(F) F(2).EndsWith(RemotePort) AndAlso F(3) = "01")
+    End Function
+
+    ''' <summary>This process's open handles on a file.</summary>
+    Function FileHandles(File As String) As Integer
+        Return IO.Directory.GetFiles("/proc/self/fd").Count(Function(F) New IO.FileInfo(F).LinkTarget = File)
+    End Function
+
 End Module

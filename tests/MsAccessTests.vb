@@ -24,6 +24,11 @@ Public Class MsAccessTests
         AssertRoundTrip(Db, "items")
     End Sub
 
+    <Fact>
+    Sub GetExecute_Failures_CloseTheFile()
+        AssertFailuresCloseTheConnection(Db, Function() FileHandles(Db.Location))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         IO.File.Delete(Db.Location)
     End Sub

@@ -27,4 +27,9 @@ Public Class MsSQLTests
         AssertImageRoundTrip(Db(), "mssql_images", "IMAGE")
     End Sub
 
+    <Fact>
+    Sub GetExecute_Failures_CloseTheConnection()
+        AssertFailuresCloseTheConnection(Db(), Function() ServerConnections(Env("ACTDB_MSSQL_PORT", "1433")), WithImage:=True)
+    End Sub
+
 End Class

@@ -25,4 +25,9 @@ Public Class MySQLTests
         AssertImageRoundTrip(Db(), "mysql_images", "LONGBLOB")
     End Sub
 
+    <Fact>
+    Sub GetExecute_Failures_CloseTheConnection()
+        AssertFailuresCloseTheConnection(Db(), Function() ServerConnections("3306"), WithImage:=True)
+    End Sub
+
 End Class

@@ -26,6 +26,11 @@ Public Class OracleTests
         AssertRoundTrip(Db, "items")
     End Sub
 
+    <Fact>
+    Sub GetExecute_Failures_CloseTheFile()
+        AssertFailuresCloseTheConnection(Db, Function() FileHandles(File))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("TWO_TASK", Nothing)
         IO.File.Delete(File)

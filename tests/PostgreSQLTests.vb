@@ -29,4 +29,9 @@ Public Class PostgreSQLTests
         Assert.Null(Rows)
     End Sub
 
+    <Fact>
+    Sub GetExecute_Failures_CloseTheConnection()
+        AssertFailuresCloseTheConnection(Db(), Function() ServerConnections(Env("ACTDB_PGPORT", "5432")))
+    End Sub
+
 End Class
