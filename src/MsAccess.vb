@@ -19,10 +19,8 @@ Public Class MsAccess
     ''' </summary>
     Public Function TestKoneksi() As String
         Dim AccessKoneksi As OleDb.OleDbConnection
-        Dim AccessCmd As OleDb.OleDbCommand
         Try
             AccessKoneksi = New OleDb.OleDbConnection(GetConnectionString)
-            AccessCmd = New OleDb.OleDbCommand
             If AccessKoneksi.State = ConnectionState.Open Then AccessKoneksi.Close()
             AccessKoneksi.Open()
             If AccessKoneksi.State = ConnectionState.Open Then

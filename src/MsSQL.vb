@@ -27,10 +27,8 @@ Public Class MsSQL
     ''' </summary>
     Public Function TestKoneksi() As String
         Dim MsKoneksi As SqlConnection
-        Dim MsCmd As SqlCommand
         Try
             MsKoneksi = New SqlConnection(GetConnectionString)
-            MsCmd = New SqlCommand
             If MsKoneksi.State = ConnectionState.Open Then MsKoneksi.Close()
             MsKoneksi.Open()
             If MsKoneksi.State = ConnectionState.Open Then

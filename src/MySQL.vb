@@ -62,7 +62,6 @@ Public Class MySQL
     Public Function TestKoneksi() As String
         Try
             Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
-            Dim oraCommand As MySqlCommand = New MySqlCommand()
             If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
             oraConnection.Open()
             If oraConnection.State = ConnectionState.Open Then

@@ -39,7 +39,6 @@ Public Class Oracle
     Public Function TestKoneksi() As String
         Try
             Dim oraConnection As OleDbConnection = New OleDbConnection(GetConnectionString())
-            Dim oraCommand As OleDbCommand = New OleDbCommand()
             If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
             oraConnection.Open()
             If oraConnection.State = ConnectionState.Open Then

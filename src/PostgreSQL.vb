@@ -73,7 +73,6 @@ Public Class PostgreSQL
     Public Function TestKoneksi() As String
         Try
             Dim oraConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
-            Dim oraCommand As NpgsqlCommand = New NpgsqlCommand()
             If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
             oraConnection.Open()
             If oraConnection.State = ConnectionState.Open Then

@@ -31,7 +31,6 @@ Public Class SQLite
 	Public Function TestKoneksi() As String
 		Try
 			Dim oraConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
-			Dim oraCommand As SQLiteCommand = New SQLiteCommand()
 			If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
 			oraConnection.Open()
 			If oraConnection.State = ConnectionState.Open Then
