@@ -61,13 +61,13 @@ Public Class MySQL
     ''' </summary>
     Public Function TestKoneksi() As String
         Try
-            Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
-            oraConnection.Open()
-            If oraConnection.State = ConnectionState.Open Then
+            Dim myConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
+            myConnection.Open()
+            If myConnection.State = ConnectionState.Open Then
                 ' The connection is closed before reporting success, so a test leaves no session
                 ' behind.
-                oraConnection.Close()
+                myConnection.Close()
                 Return "SUKSES"
             Else
                 Return "GAGAL"
@@ -82,44 +82,44 @@ Public Class MySQL
     ''' the close finished.
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String)
-        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
-        Dim oraCommand As MySqlCommand = New MySqlCommand()
+        Dim myConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim myCommand As MySqlCommand = New MySqlCommand()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
+            If myConnection.State = ConnectionState.Closed Then myConnection.Open()
+            myCommand.Connection = myConnection
             ' A timeout of 0 means no limit. A long statement is never cut off, and the caller
             ' waits as long as the server does.
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraCommand.ExecuteNonQuery()
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            myCommand.CommandTimeout = 0
+            myCommand.CommandType = CommandType.Text
+            myCommand.CommandText = Query
+            myCommand.ExecuteNonQuery()
+            myCommand = Nothing
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
             ' This is set after the close, so an error while closing is reported as its message.
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
         End Try
     End Sub
 
     Public Sub GetExecute(ByVal Query As String, ByVal ArrayImage() As Byte, ByRef StringResult As String)
-        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
-        Dim oraCommand As MySqlCommand = New MySqlCommand()
+        Dim myConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim myCommand As MySqlCommand = New MySqlCommand()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraCommand.Parameters.AddWithValue("@Picture", ArrayImage)
-            oraCommand.ExecuteNonQuery()
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If myConnection.State = ConnectionState.Closed Then myConnection.Open()
+            myCommand.Connection = myConnection
+            myCommand.CommandTimeout = 0
+            myCommand.CommandType = CommandType.Text
+            myCommand.CommandText = Query
+            myCommand.Parameters.AddWithValue("@Picture", ArrayImage)
+            myCommand.ExecuteNonQuery()
+            myCommand = Nothing
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
         End Try
     End Sub
 
@@ -128,32 +128,32 @@ Public Class MySQL
     ''' check StringResult before using it.
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String, ByRef TabelResult As DataTable)
-        Dim oraConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
-        Dim oraCommand As MySqlCommand = New MySqlCommand()
-        Dim oraDataAdapter As MySqlDataAdapter = New MySqlDataAdapter()
-        Dim oraDataSet As DataSet = New DataSet()
+        Dim myConnection As MySqlConnection = New MySqlConnection(GetConnectionString())
+        Dim myCommand As MySqlCommand = New MySqlCommand()
+        Dim myDataAdapter As MySqlDataAdapter = New MySqlDataAdapter()
+        Dim myDataSet As DataSet = New DataSet()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraDataAdapter.SelectCommand = oraCommand
+            If myConnection.State = ConnectionState.Closed Then myConnection.Open()
+            myCommand.Connection = myConnection
+            myCommand.CommandTimeout = 0
+            myCommand.CommandType = CommandType.Text
+            myCommand.CommandText = Query
+            myDataAdapter.SelectCommand = myCommand
             ' The connection was opened beforehand, so Fill leaves it open. That is why the close
             ' below is needed.
-            oraDataAdapter.Fill(oraDataSet, "MyTable")
+            myDataAdapter.Fill(myDataSet, "MyTable")
             StringResult = "SUKSES"
             ' The table stays reachable through TabelResult after the local DataSet reference is
             ' cleared below.
-            TabelResult = oraDataSet.Tables("MyTable")
-            oraDataAdapter = Nothing
-            oraDataSet = Nothing
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            TabelResult = myDataSet.Tables("MyTable")
+            myDataAdapter = Nothing
+            myDataSet = Nothing
+            myCommand = Nothing
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If myConnection.State = ConnectionState.Open Then myConnection.Close()
         End Try
     End Sub
 

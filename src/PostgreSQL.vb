@@ -72,11 +72,11 @@ Public Class PostgreSQL
     ''' </summary>
     Public Function TestKoneksi() As String
         Try
-            Dim oraConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
-            oraConnection.Open()
-            If oraConnection.State = ConnectionState.Open Then
-                oraConnection.Close()
+            Dim pgConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
+            If pgConnection.State = ConnectionState.Open Then pgConnection.Close()
+            pgConnection.Open()
+            If pgConnection.State = ConnectionState.Open Then
+                pgConnection.Close()
                 Return "SUKSES"
             Else
                 Return "GAGAL"
@@ -91,22 +91,22 @@ Public Class PostgreSQL
     ''' closed.
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String)
-        Dim oraConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
-        Dim oraCommand As NpgsqlCommand = New NpgsqlCommand()
+        Dim pgConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
+        Dim pgCommand As NpgsqlCommand = New NpgsqlCommand()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
+            If pgConnection.State = ConnectionState.Closed Then pgConnection.Open()
+            pgCommand.Connection = pgConnection
             ' A timeout of 0 lets a statement run with no time limit.
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraCommand.ExecuteNonQuery()
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            pgCommand.CommandTimeout = 0
+            pgCommand.CommandType = CommandType.Text
+            pgCommand.CommandText = Query
+            pgCommand.ExecuteNonQuery()
+            pgCommand = Nothing
+            If pgConnection.State = ConnectionState.Open Then pgConnection.Close()
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If pgConnection.State = ConnectionState.Open Then pgConnection.Close()
         End Try
     End Sub
 
@@ -115,30 +115,30 @@ Public Class PostgreSQL
     ''' StringResult is not "SUKSES".
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String, ByRef TabelResult As DataTable)
-        Dim oraConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
-        Dim oraCommand As NpgsqlCommand = New NpgsqlCommand()
-        Dim oraDataAdapter As NpgsqlDataAdapter = New NpgsqlDataAdapter()
-        Dim oraDataSet As DataSet = New DataSet()
+        Dim pgConnection As NpgsqlConnection = New NpgsqlConnection(GetConnectionString())
+        Dim pgCommand As NpgsqlCommand = New NpgsqlCommand()
+        Dim pgDataAdapter As NpgsqlDataAdapter = New NpgsqlDataAdapter()
+        Dim pgDataSet As DataSet = New DataSet()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraDataAdapter.SelectCommand = oraCommand
+            If pgConnection.State = ConnectionState.Closed Then pgConnection.Open()
+            pgCommand.Connection = pgConnection
+            pgCommand.CommandTimeout = 0
+            pgCommand.CommandType = CommandType.Text
+            pgCommand.CommandText = Query
+            pgDataAdapter.SelectCommand = pgCommand
             ' The connection is already open, so Fill leaves it open. The close further down ends
             ' the session.
-            oraDataAdapter.Fill(oraDataSet, "MyTable")
+            pgDataAdapter.Fill(pgDataSet, "MyTable")
             StringResult = "SUKSES"
-            TabelResult = oraDataSet.Tables("MyTable")
-            oraDataAdapter = Nothing
-            oraDataSet = Nothing
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            TabelResult = pgDataSet.Tables("MyTable")
+            pgDataAdapter = Nothing
+            pgDataSet = Nothing
+            pgCommand = Nothing
+            If pgConnection.State = ConnectionState.Open Then pgConnection.Close()
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If pgConnection.State = ConnectionState.Open Then pgConnection.Close()
         End Try
     End Sub
 

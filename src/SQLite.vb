@@ -30,11 +30,11 @@ Public Class SQLite
 	''' </summary>
 	Public Function TestKoneksi() As String
 		Try
-			Dim oraConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
-			If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
-			oraConnection.Open()
-			If oraConnection.State = ConnectionState.Open Then
-				oraConnection.Close()
+			Dim liteConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
+			If liteConnection.State = ConnectionState.Open Then liteConnection.Close()
+			liteConnection.Open()
+			If liteConnection.State = ConnectionState.Open Then
+				liteConnection.Close()
 				Return "SUKSES"
 			Else
 				Return "GAGAL"
@@ -48,21 +48,21 @@ Public Class SQLite
     ''' For statements without rows. "SUKSES" is written only after the close succeeds.
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String)
-        Dim oraConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
-        Dim oraCommand As SQLiteCommand = New SQLiteCommand()
+        Dim liteConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
+        Dim liteCommand As SQLiteCommand = New SQLiteCommand()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraCommand.ExecuteNonQuery()
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If liteConnection.State = ConnectionState.Closed Then liteConnection.Open()
+            liteCommand.Connection = liteConnection
+            liteCommand.CommandTimeout = 0
+            liteCommand.CommandType = CommandType.Text
+            liteCommand.CommandText = Query
+            liteCommand.ExecuteNonQuery()
+            liteCommand = Nothing
+            If liteConnection.State = ConnectionState.Open Then liteConnection.Close()
             StringResult = "SUKSES"
         Catch ex As Exception
             StringResult = ex.Message
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If liteConnection.State = ConnectionState.Open Then liteConnection.Close()
         End Try
     End Sub
 
@@ -70,30 +70,30 @@ Public Class SQLite
     ''' The result comes back in the table "MyTable". It is Nothing on failure.
     ''' </summary>
     Public Sub GetExecute(ByVal Query As String, ByRef StringResult As String, ByRef TabelResult As DataTable)
-        Dim oraConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
-        Dim oraCommand As SQLiteCommand = New SQLiteCommand()
-        Dim oraDataAdapter As SQLiteDataAdapter = New SQLiteDataAdapter()
-        Dim oraDataSet As DataSet = New DataSet()
+        Dim liteConnection As SQLiteConnection = New SQLiteConnection(GetConnectionString())
+        Dim liteCommand As SQLiteCommand = New SQLiteCommand()
+        Dim liteDataAdapter As SQLiteDataAdapter = New SQLiteDataAdapter()
+        Dim liteDataSet As DataSet = New DataSet()
         Try
-            If oraConnection.State = ConnectionState.Closed Then oraConnection.Open()
-            oraCommand.Connection = oraConnection
-            oraCommand.CommandTimeout = 0
-            oraCommand.CommandType = CommandType.Text
-            oraCommand.CommandText = Query
-            oraDataAdapter.SelectCommand = oraCommand
+            If liteConnection.State = ConnectionState.Closed Then liteConnection.Open()
+            liteCommand.Connection = liteConnection
+            liteCommand.CommandTimeout = 0
+            liteCommand.CommandType = CommandType.Text
+            liteCommand.CommandText = Query
+            liteDataAdapter.SelectCommand = liteCommand
             ' The connection was opened first, so Fill leaves it open. The close below is what
             ' releases the file.
-            oraDataAdapter.Fill(oraDataSet, "MyTable")
+            liteDataAdapter.Fill(liteDataSet, "MyTable")
             StringResult = "SUKSES"
-            TabelResult = oraDataSet.Tables("MyTable")
-            oraDataAdapter = Nothing
-            oraDataSet = Nothing
-            oraCommand = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            TabelResult = liteDataSet.Tables("MyTable")
+            liteDataAdapter = Nothing
+            liteDataSet = Nothing
+            liteCommand = Nothing
+            If liteConnection.State = ConnectionState.Open Then liteConnection.Close()
         Catch ex As Exception
             StringResult = ex.Message
             TabelResult = Nothing
-            If oraConnection.State = ConnectionState.Open Then oraConnection.Close()
+            If liteConnection.State = ConnectionState.Open Then liteConnection.Close()
         End Try
     End Sub
 
